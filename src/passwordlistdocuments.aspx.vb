@@ -206,7 +206,7 @@ Partial Class passwords_documents_passwordlistdocuments
         Response.Redirect("/passwords/shared/viewpasswords.aspx?SortSeed=" & SortSeed)
     End Sub
 
-    Public Sub OpenDocument()
+    Public Sub OpenDocument() Handles OpenDocumentButton.ServerClick
         Dim arrValues As String()
         arrValues = hiddenDocumentProperties.Value.ToString().Split("¿")
 
@@ -218,7 +218,7 @@ Partial Class passwords_documents_passwordlistdocuments
         ScriptManager.RegisterStartupScript(Me.Page, Me.GetType(), "CloseWindow", Script.ToString(), True)
     End Sub
 
-    Public Sub DownloadDocument()
+    Public Sub DownloadDocument() Handles DownloadDocumentButton.ServerClick
         Dim dt As DataTable = New DataTable
         Dim DocumentID As String = Session("DocumentID")
 
