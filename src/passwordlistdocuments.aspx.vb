@@ -51,9 +51,9 @@ Partial Class passwords_documents_passwordlistdocuments
                     GridActionsComboBox.Enabled = False
                 End If
             Catch ex As Exception
-                Context.Session("ErrorCode") = ex.Message.ToString()
-                Context.Session("stacktrace") = ex.StackTrace.ToString()
-                Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message.ToString() & ", StackTrace = " & ex.StackTrace.ToString(), "Error")
+                Context.Session("ErrorCode") = ex.Message
+                Context.Session("stacktrace") = ex.StackTrace
+                Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message & ", StackTrace = " & ex.StackTrace, "Error")
             End Try
 
         End If
@@ -61,25 +61,25 @@ Partial Class passwords_documents_passwordlistdocuments
 
     Protected Sub RadMenu1_ItemClick(sender As Object, e As Telerik.Web.UI.RadMenuEventArgs)
         Dim arrValues As String()
-        arrValues = e.Item.Value.ToString().Split("¿")
+        arrValues = e.Item.Value.Split("¿")
 
         Dim SelectedItem As String = e.Item.Text
         Select Case SelectedItem
             Case "Download Document"
                 Session("DocumentID") = arrValues(0)
                 Dim Script As String = "initiateDownloadDocument();"
-                ScriptManager.RegisterStartupScript(Me.Page, Me.GetType(), "OpenWindow", Script.ToString(), True)
+                ScriptManager.RegisterStartupScript(Me.Page, Me.GetType(), "OpenWindow", Script, True)
             Case "Upload Updated Document"
                 Session("DocumentID") = arrValues(0)
                 Session("LinkID") = ""
                 Dim Script As String = "UploadUpdatedDocument();"
-                ScriptManager.RegisterStartupScript(Me.Page, Me.GetType(), "OpenWindow", Script.ToString(), True)
+                ScriptManager.RegisterStartupScript(Me.Page, Me.GetType(), "OpenWindow", Script, True)
             Case "Edit Properties"
                 Session("DocumentID") = arrValues(0)
                 Session("LinkID") = ""
                 Dim url As String = "/passwords/documents/editdocument.aspx?PasswordListDocument=True&Folder=False&LinkID="
                 Dim Script As String = "top.openMyRadWindow('" & url & "', 600, 410);"
-                ScriptManager.RegisterStartupScript(Me.Page, Me.GetType(), "OpenWindow", Script.ToString(), True)
+                ScriptManager.RegisterStartupScript(Me.Page, Me.GetType(), "OpenWindow", Script, True)
             Case "Delete"
                 DeleteDocument(arrValues(0), arrValues(1))
                 RadGrid1.Rebind()
@@ -123,9 +123,9 @@ Partial Class passwords_documents_passwordlistdocuments
             If ex.Message.Contains("'Date' is not valid") Then
                 Response.Redirect("/error/dateerror.aspx")
             Else
-                Context.Session("ErrorCode") = ex.Message.ToString()
-                Context.Session("stacktrace") = ex.StackTrace.ToString()
-                Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message.ToString() & ", StackTrace = " & ex.StackTrace.ToString(), "Error")
+                Context.Session("ErrorCode") = ex.Message
+                Context.Session("stacktrace") = ex.StackTrace
+                Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message & ", StackTrace = " & ex.StackTrace, "Error")
             End If
         End Try
     End Sub
@@ -153,7 +153,7 @@ Partial Class passwords_documents_passwordlistdocuments
         GridActionsComboBox.SelectedValue = "Grid Layout Actions..."
 
         Dim Script As String = "displayPopupMessage('Grid Settings Successfully Saved.');"
-        ScriptManager.RegisterStartupScript(Me.Page, Me.GetType(), "runJavaScript", Script.ToString(), True)
+        ScriptManager.RegisterStartupScript(Me.Page, Me.GetType(), "runJavaScript", Script, True)
     End Sub
 
     Protected Sub RadGrid1_NeedDataSource(source As Object, e As Telerik.Web.UI.GridNeedDataSourceEventArgs) Handles RadGrid1.NeedDataSource
@@ -177,9 +177,9 @@ Partial Class passwords_documents_passwordlistdocuments
                 col.DataFormatString = "{0:" + datetimeformatinfo.ShortDatePattern + "}"
             End If
         Catch ex As Exception
-            Context.Session("ErrorCode") = ex.Message.ToString()
-            Context.Session("stacktrace") = ex.StackTrace.ToString()
-            Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message.ToString() & ", StackTrace = " & ex.StackTrace.ToString(), "Error")
+            Context.Session("ErrorCode") = ex.Message
+            Context.Session("stacktrace") = ex.StackTrace
+            Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message & ", StackTrace = " & ex.StackTrace, "Error")
         End Try
     End Sub
 
@@ -208,14 +208,14 @@ Partial Class passwords_documents_passwordlistdocuments
 
     Public Sub OpenDocument() Handles OpenDocumentButton.ServerClick
         Dim arrValues As String()
-        arrValues = hiddenDocumentProperties.Value.ToString().Split("¿")
+        arrValues = hiddenDocumentProperties.Value.Split("¿")
 
         Dim DocumentID As String = arrValues(0)
         Session("DocumentID") = arrValues(0)
         Session("DocumentType") = "PasswordList"
 
         Dim Script As String = "openInNewTab();"
-        ScriptManager.RegisterStartupScript(Me.Page, Me.GetType(), "CloseWindow", Script.ToString(), True)
+        ScriptManager.RegisterStartupScript(Me.Page, Me.GetType(), "CloseWindow", Script, True)
     End Sub
 
     Public Sub DownloadDocument() Handles DownloadDocumentButton.ServerClick
@@ -225,7 +225,7 @@ Partial Class passwords_documents_passwordlistdocuments
         dt = Document.QueryPasswordListDocument(DocumentID)
 
         If dt.Rows.Count = 0 Then
-            HttpContext.Current.Session("FunctionCall") = "Page = " & Page.Request.Url.AbsolutePath & ", Method = " & System.Reflection.MethodBase.GetCurrentMethod().Name.ToString()
+            HttpContext.Current.Session("FunctionCall") = "Page = " & Page.Request.Url.AbsolutePath & ", Method = " & System.Reflection.MethodBase.GetCurrentMethod().Name
             Response.Redirect("/error/recordnotfound.aspx", False)
         Else
             For Each dr As DataRow In dt.Rows
