@@ -162,9 +162,7 @@ Partial Class passwords_documents_passwordlistdocuments
 
     Protected Sub Get_RadGrid1_Data()
         Try
-            Dim dt As New DataTable
-
-            dt = Document.QueryPasswordListDocuments(Session("PasswordListID"))
+            Dim dt As DataTable = Document.QueryPasswordListDocuments(Session("PasswordListID"))
 
             RadGrid1.DataSource = dt
 
@@ -210,7 +208,6 @@ Partial Class passwords_documents_passwordlistdocuments
         Dim arrValues As String()
         arrValues = hiddenDocumentProperties.Value.Split("¿")
 
-        Dim DocumentID As String = arrValues(0)
         Session("DocumentID") = arrValues(0)
         Session("DocumentType") = "PasswordList"
 
@@ -219,10 +216,9 @@ Partial Class passwords_documents_passwordlistdocuments
     End Sub
 
     Public Sub DownloadDocument() Handles DownloadDocumentButton.ServerClick
-        Dim dt As DataTable = New DataTable
         Dim DocumentID As String = Session("DocumentID")
 
-        dt = Document.QueryPasswordListDocument(DocumentID)
+        Dim dt As DataTable = Document.QueryPasswordListDocument(DocumentID)
 
         If dt.Rows.Count = 0 Then
             HttpContext.Current.Session("FunctionCall") = "Page = " & Page.Request.Url.AbsolutePath & ", Method = " & System.Reflection.MethodBase.GetCurrentMethod().Name
@@ -234,8 +230,7 @@ Partial Class passwords_documents_passwordlistdocuments
                 Response.Buffer = True
                 Response.AddHeader("Content-Disposition", "attachment; filename=" & """" + dr("DocumentName") + """")
 
-                Dim isHTML As Boolean = False
-                isHTML = Common.CheckIfHTMLTypeFile(dr("DocumentName").ToString())
+                Dim isHTML As Boolean = Common.CheckIfHTMLTypeFile(dr("DocumentName").ToString())
                 If isHTML Then
                     ' we do not want to allow the download or opening of .html function, as it allows malicious content to be injected to other users browserss
                     Dim HtmlSanitizer As New Ganss.XSS.HtmlSanitizer()
