@@ -232,7 +232,7 @@ Partial Class passwords_documents_passwordlistdocuments
 
                 Dim isHTML As Boolean = Common.CheckIfHTMLTypeFile(dr("DocumentName").ToString())
                 If isHTML Then
-                    ' we do not want to allow the download or opening of .html function, as it allows malicious content to be injected to other users browserss
+                    ' we do not want to allow the download or opening of .html function, as it allows malicious content to be injected to other users' browsers
                     Dim HtmlSanitizer As New Ganss.XSS.HtmlSanitizer()
                     Response.BinaryWrite(System.Text.Encoding.Default.GetBytes(HtmlSanitizer.Sanitize(dr("DocumentContent"))))
                 Else
